@@ -77,7 +77,7 @@ Module Matrix
     Dim DataBlock(2) As Integer
 
     Const UserCode As Short = 1234  ' Sollte unbedingt von einer Seriennummer des Dongles abhängen
-    Const DNG_Port As Short = 85 ' Default-Port (dez)
+    Friend Const DNG_Port As Short = 85 ' Default-Port (dez)
 
 #End Region
 
