@@ -198,8 +198,7 @@ Module Matrix
     'The data field of the dongle is filled with zero, if the dongle is new and was never programmed.
     'Note: the program is stopped at the parallel port as soon as there is no dongle present with the desired serial number.
     Public Sub Read_Dongle_Data()
-        ' J is an Object, so it is converted with CInt before it is used as an index.
-        Dim J As Object
+        Dim J As Integer
         Dim RetText As String
 
         RetCode = rInit_MatrixAPI()
@@ -223,7 +222,7 @@ Module Matrix
             RetText = "フィールドデータ: " & vbCr & vbCr
             For J = 0 To 2
                 RetText = RetText & "Var" & VB6.Format(J + 1, "0000") _
-                    & ":  " & CStr(DataIn(CInt(J))) & vbCr
+                    & ":  " & CStr(DataIn(J)) & vbCr
             Next
 
             MsgBox(RetText)
@@ -239,7 +238,7 @@ Module Matrix
     'Other return values indicate an error. The program is stopped as soon as there is no dongle present with the desired serial number.
     Public Sub Write_Dongle_Data()
 
-        Dim J As Object
+        Dim J As Integer
 
         RetCode = rInit_MatrixAPI()
 
@@ -252,7 +251,7 @@ Module Matrix
         For J = 0 To 2
             ' Fills DataOut(0..2) with 101, 102 and 103. The message below names these values
             ' literally, so update it if the loop changes.
-            DataOut(CInt(J)) = CInt(101 + J)
+            DataOut(J) = 101 + J
         Next
 
         ' The count 3 must match the three elements filled above.
